@@ -146,19 +146,19 @@ Partial Public Class frmTerminal
                 If My.Settings.SystemMode = SystemModes.Main.ToString() Then
                     ' In UDP mode the listening port is the only thing that separates main traffic
                     ' from backup traffic, for example 27333 versus 27335.
-                    mRXSocket = New NorterenSocket(PortTypes.UDPReceive, sAdapter, VIEWER_MAIN, "", 0, 16384, 0, "|")
+                    mRXSocket = New NorterenSocket(PortTypes.UDPReceiver, sAdapter, VIEWER_MAIN, "", 0, 16384, 0, "|")
                 Else
-                    mRXSocket = New NorterenSocket(PortTypes.UDPReceive, sAdapter, VIEWER_BACKUP, "", 0, 16384, 0, "|")
+                    mRXSocket = New NorterenSocket(PortTypes.UDPReceiver, sAdapter, VIEWER_BACKUP, "", 0, 16384, 0, "|")
                 End If
                 mRXSocket.InputDelegate = New NorterenSocket.DataInputDelegate(AddressOf RXDataFromSocket)
                 mRXSocket.StreamEncoding = StreamEncodings.UTF8
                 mRXSocket.Open()
                 If My.Settings.SystemMode = SystemModes.Main.ToString() Then
-                    ' Outgoing UDP goes to the limited broadcast address, so the timing computer's
-                    ' IP is not needed here.
-                    mTXSocket = New NorterenSocket(PortTypes.UDPSend, sAdapter, 0, "255.255.255.255", TERMINAL_MAIN, 0, 0, "|")
+                    ' Outgoing UDP goes to the BroadcastAddress setting (by default the limited
+                    ' broadcast address), so the timing computer's IP is not needed here.
+                    mTXSocket = New NorterenSocket(PortTypes.UDPTransmitter, sAdapter, 0, My.Settings.BroadcastAddress, TERMINAL_MAIN, 0, 0, "|")
                 Else
-                    mTXSocket = New NorterenSocket(PortTypes.UDPSend, sAdapter, 0, "255.255.255.255", TERMINAL_BACKUP, 0, 0, "|")
+                    mTXSocket = New NorterenSocket(PortTypes.UDPTransmitter, sAdapter, 0, My.Settings.BroadcastAddress, TERMINAL_BACKUP, 0, 0, "|")
                 End If
                 mTXSocket.StreamEncoding = StreamEncodings.UTF8
                 mTXSocket.Open()

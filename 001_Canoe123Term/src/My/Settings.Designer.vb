@@ -193,6 +193,16 @@ Namespace My
                 Me("SectorMarkers") = value
             End Set
         End Property
+
+        <Global.System.Configuration.UserScopedSettingAttribute(), Global.System.Diagnostics.DebuggerNonUserCodeAttribute(), Global.System.Configuration.DefaultSettingValueAttribute("255.255.255.255")> _
+        Public Property BroadcastAddress() As String
+            Get
+                Return CType(Me("BroadcastAddress"), String)
+            End Get
+            Set(ByVal value As String)
+                Me("BroadcastAddress") = value
+            End Set
+        End Property
     End Class
 End Namespace
 
