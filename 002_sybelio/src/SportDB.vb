@@ -2374,8 +2374,8 @@ Public Class SportDB
     Public Shared Function Age(
         ByVal BirthDate As DateTime, ByVal Today As DateTime) As Integer
         Age = Today.Year - BirthDate.Year
-        If Today.Month >= BirthDate.Month And _
-                Today.Day >= BirthDate.Day Then Age += 1
+        If Today.Month < BirthDate.Month Or _
+                (Today.Month = BirthDate.Month And Today.Day < BirthDate.Day) Then Age -= 1
     End Function
 
     ''' <summary>
