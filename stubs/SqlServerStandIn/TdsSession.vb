@@ -363,6 +363,7 @@ Class TdsSession
     ''' <summary>One result set: COLMETADATA, [TABNAME, COLINFO,] ROW tokens, DONE (command SELECT).</summary>
     Private Sub Result(ByVal Rdr As NpgsqlDataReader, ByVal KeyInfo As Boolean, ByVal DoneCode As Integer)
         Dim Columns As ReadOnlyCollection(Of Schema.NpgsqlDbColumn) = Rdr.GetColumnSchema()
+        If Trace Then Console.WriteLine("columns: " & String.Join(", ", Columns.Select(Function(C) C.ColumnName & "/" & C.BaseTableName & "/" & C.DataTypeName & "/" & C.ColumnSize.ToString & "/null=" & C.AllowDBNull.ToString & "/key=" & C.IsKey.ToString)))
         Dim Rows As New List(Of Object())
         While Rdr.Read()
             Dim Values(Columns.Count - 1) As Object
@@ -377,9 +378,10 @@ Class TdsSession
         For K As Integer = 0 To Columns.Count - 1
             Dim C As Schema.NpgsqlDbColumn = Columns(K)
             Types.Add(TdsType.ForColumn(C, Rows, K))
-            ' Flags: nullable (1), updatable (4) for a column of a base table.
+            ' Flags: nullable (1); updatability "unknown" (8) for a column of a base table (SqlClient
+            ' takes only that bit of the two: 0 there means read-only).
             Output.U32(0)
-            Output.U16(If(If(C.AllowDBNull, True), 1, 0) Or If(KeyInfo AndAlso Not String.IsNullOrEmpty(C.BaseTableName), 4, 0))
+            Output.U16(If(If(C.AllowDBNull, True), 1, 0) Or If(KeyInfo AndAlso Not String.IsNullOrEmpty(C.BaseTableName), 8, 0))
             Types(K).WriteInfo(Output)
             Output.BVarChar(C.ColumnName)
         Next
