@@ -281,7 +281,7 @@ Imports System.Text
     ''' Setzt mValue auf Basis des Zeitstrings (nur Ziffern werden gewandelt)
     ''' </summary>
     ''' <value></value>
-    ''' <remarks>alle Zeichen außer Ziffern werden ignoriert
+    ''' <remarks>alle Zeichen außer Ziffern und Vorzeichen werden ignoriert
     ''' .: dient zur Präzisionsbestimmung</remarks>
     Public WriteOnly Property Time() As String
         Set(ByVal value As String)
@@ -300,11 +300,11 @@ Imports System.Text
             sbTime = New StringBuilder(9)
             bNegative = False
 
-            ' Only digits are kept, so colons do not delimit fields. Every field is read by
+            ' Only digits and signs are kept, so colons do not delimit fields. Every field is read by
             ' position and needs two digits: "1:02.5" reads as 62500 ms but "1:2.5" reads as 12500
             ' ms.
             For i As Integer = 0 To value.Length - 1
-                If Char.IsDigit(value(i)) Then
+                If Char.IsDigit(value(i)) Or value(i) = "-"c Or value(i) = "+"c Then
                     sbTime.Append(value(i))
                 End If
             Next
