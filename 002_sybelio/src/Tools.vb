@@ -126,8 +126,8 @@ Public Class Tools
         Try
             I = FileName.LastIndexOf("/")
             L = FileName.LastIndexOf("\")
-            If I = -1 Then I = L Else If (L >= 0) And (L < I) Then I = L
-            PathOnly = CorrectPath(FileName.Substring(0, L))
+            If I = -1 Then I = L Else If (L >= 0) And (L > I) Then I = L
+            PathOnly = CorrectPath(FileName.Substring(0, I))
         Catch ex As Exception
             PathOnly = ""
         End Try
@@ -140,8 +140,8 @@ Public Class Tools
         Try
             I = FileName.LastIndexOf("/")
             L = FileName.LastIndexOf("\")
-            If I = -1 Then I = L Else If (L >= 0) And (L < I) Then I = L
-            FileNameOnly = FileName.Substring(L + 1)
+            If I = -1 Then I = L Else If (L >= 0) And (L > I) Then I = L
+            FileNameOnly = FileName.Substring(I + 1)
         Catch ex As Exception
             FileNameOnly = ""
         End Try
