@@ -32,7 +32,7 @@ Public Class Tools
                 Try
                     f.Width = R.GetValue("Width", f.Width.ToString)
                     f.Height = R.GetValue("Height", f.Height.ToString)
-                    f.WindowState = R.GetValue("Windowstate", f.WindowState)
+                    f.WindowState = R.GetValue("WindowState", f.WindowState)
                 Catch ex As Exception
                 End Try
             End If

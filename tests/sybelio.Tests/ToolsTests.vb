@@ -25,6 +25,19 @@ Public Class ToolsTests
     End Sub
 
     <Fact>
+    Public Sub MaximizedFormComesBackMaximizedAndAnUnsavedOneOpensMaximized()
+        Dim F As New Form With {.Name = "ToolsTestsMaximized", .WindowState = FormWindowState.Maximized}
+        Tools.FormSizeToSettings(F)
+        Dim G As New Form With {.Name = F.Name}
+        Tools.FormSizeFromSettings(G)
+        Assert.Equal(FormWindowState.Maximized, G.WindowState)
+
+        Dim NeverSaved As New Form With {.Name = "ToolsTestsNeverSaved"}
+        Tools.FormSizeFromSettings(NeverSaved)
+        Assert.Equal(FormWindowState.Maximized, NeverSaved.WindowState)
+    End Sub
+
+    <Fact>
     Public Sub SettingsFilesInXmlAndBinary()
         Dim D As String = TempDir()
         Dim P As New clsPortSettings("UDPReceiver:27333:0:8:1:n::host:UTF8:")
