@@ -416,7 +416,7 @@ Public Class Tools
         Dim Temp As New System.Text.StringBuilder
         If AllHex = True Then
             For I = 1 To RawData.Length
-                Temp.AppendFormat("{0:X} ", RawData.Chars(I - 1))
+                Temp.AppendFormat("{0:X} ", AscW(RawData.Chars(I - 1)))
             Next
         Else
             For I = 1 To RawData.Length

@@ -133,6 +133,11 @@ Public Class ToolsTests
         Assert.Equal(0, Tools.Number("x"))
     End Sub
 
+    <Fact>
+    Public Sub LogTransformShowsCharacterCodesInHex()
+        Assert.Equal("2 41 3 ", Tools.LogTransform(ASCIIBinary.STX & "A" & ASCIIBinary.ETX, True))
+    End Sub
+
     ' ---------- L9: web page ----------
 
     ' Serves Body once from a listener on a free loopback port and loads it as a caller would.
