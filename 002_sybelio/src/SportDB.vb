@@ -365,12 +365,11 @@ Public Class SportDB
                     CalcT2 = New TimeSpan(25, 23, 59, 59)
                     Dend = Dstart.Add(CalcT2)
                 Case "S"
-                    ' "S0203" starts on 1 Sep 2002 and ends 364 days later at 31 Aug 2003
-                    ' 23:59:59.
+                    ' "S0203" starts on 1 Sep 2002 and ends a year later at 31 Aug 2003
+                    ' 23:59:59, leap day or not.
                     CalcS = Period.Substring(1)
                     Dstart = FirstDayOfSeason(CalcS)
-                    CalcT2 = New TimeSpan(364, 23, 59, 59)
-                    Dend = Dstart.Add(CalcT2)
+                    Dend = Dstart.AddYears(1).AddSeconds(-1)
                 Case "U"
                     ' "U2005" covers 1 Jan 2005 to 31 Dec 2005 23:59:59. A non-numeric year falls
                     ' back to the current year.
@@ -381,8 +380,7 @@ Public Class SportDB
                         YearTo = T.Year
                     End Try
                     Dstart = New Date(YearTo, 1, 1)
-                    CalcT2 = New TimeSpan(364, 23, 59, 59)
-                    Dend = Dstart.Add(CalcT2)
+                    Dend = Dstart.AddYears(1).AddSeconds(-1)
 
                 Case Else
                     ' Any other code covers today, starting one second after midnight and spanning
@@ -1303,7 +1301,8 @@ Public Class SportDB
     End Function
 
     ''' <summary>
-    ''' The caller's connection must be open. With several rows, the last one decides List.
+    ''' The caller's connection must be open. Race is composed as RaceTitle does. With several rows,
+    ''' the last one decides Venue, Race and List.
     ''' </summary>
     Public Shared Sub EventTitles(ByVal UseConnection As SqlClient.SqlConnection, ByVal RaceID As String, ByRef Venue As String, ByRef Race As String, ByRef List As String)
 
@@ -1312,6 +1311,8 @@ Public Class SportDB
         SQLCmd.Connection = UseConnection
         Dim Rdr As SqlClient.SqlDataReader = SQLCmd.ExecuteReader
         While Rdr.Read
+            Venue = DBField(Rdr, "venue")
+            Race = DBField(Rdr, "category") & " " & If(Rdr("km") Is DBNull.Value, "", CStr(Rdr("km")) & " km ") & DBField(Rdr, "discipline")
             Select Case CInt(Rdr.Item("statusid"))
                 Case Sybelio.SportDB.RaceDBStatus.Canceled
                     List = "The Event has been canceled"
