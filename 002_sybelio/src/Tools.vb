@@ -580,10 +580,11 @@ Public Class Tools
             Dim UriResponse As System.Net.WebResponse = UriRequest.GetResponse()
             Dim ResponseStream As System.IO.Stream = UriResponse.GetResponseStream()
             Dim buffer() As Byte = New Byte(512) {}
+            Dim chars() As Char = New Char(512) {}
+            Dim dec As System.Text.Decoder = System.Text.Encoding.GetEncoding("utf-8").GetDecoder() ' keeps a character split between two reads
             Dim AnzBytes As Integer = ResponseStream.Read(buffer, 0, 512)
             While (AnzBytes > 0)
-                Dim enc As System.Text.Encoding = System.Text.Encoding.GetEncoding("utf-8")
-                Ret.Append(enc.GetString(buffer, 0, AnzBytes))
+                Ret.Append(chars, 0, dec.GetChars(buffer, 0, AnzBytes, chars, 0))
                 AnzBytes = ResponseStream.Read(buffer, 0, 512)
             End While
         Catch ex As Exception ' Non-existent Pages, no Rights etc.

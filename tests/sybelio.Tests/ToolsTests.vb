@@ -168,6 +168,12 @@ Public Class ToolsTests
     End Sub
 
     <Fact>
+    Public Sub LoadWebPageKeepsACharacterSplitBetweenReads()
+        Dim Body As String = New String("a"c, 511) & "ä"
+        Assert.Equal(Body, LoadServed(Text.Encoding.UTF8.GetBytes(Body), False))
+    End Sub
+
+    <Fact>
     Public Sub LoadWebPageOfNoServerIsEmpty()
         Dim L As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
         L.Start()
