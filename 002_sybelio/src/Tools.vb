@@ -334,8 +334,9 @@ Public Class Tools
             TimeStp = Date.Now
             MM.Append(ASCIIBinary.STX)
             MM.Append("....") ' STX + Längenfeld (4 Zeichen)
+            MM.Append(Tools.rbID)                           ' System (IDENTIFIER)
             MM.Append(SeqNr.ToString.PadLeft(4))            ' Laufende Nummer (4 Zeichen) 0000 .. 9999
-            MM.Append(TimeStp.ToString("ddmmyyyyHHMMSS"))       ' Zeitstempel    (14 Zeichen)
+            MM.Append(TimeStp.ToString("ddMMyyyyHHmmss"))       ' Zeitstempel    (14 Zeichen)
             MM.Append(Tools.rbCfgID)            ' ProgrammStartNummer (8 Zeichen) fix mit Time
             MM.Append(cmdId.ToString("X").PadLeft(2, "0"))                  ' Command (2 Zeichen)
             MM.Append(Data)
