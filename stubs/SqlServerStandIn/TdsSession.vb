@@ -144,7 +144,7 @@ Class TdsSession
     ''' <summary>An ERROR token (number 50000, severity 16) and a DONE with the error bit.</summary>
     Private Sub Fail(ByVal Ex As Exception, ByVal DoneCode As Integer, ByVal Sql As String)
         Dim Message As String = If(TypeOf Ex Is PostgresException, CType(Ex, PostgresException).MessageText, Ex.Message)
-        Console.WriteLine("error: " & Message & If(Sql = "", "", " in: " & Sql))
+        Console.WriteLine("error: " & Message & If(Sql = "", "", " in: " & Sql) & If(Trace, Ex.StackTrace, ""))
         Dim B As New TdsWriter
         B.U32(50000) : B.U8(1) : B.U8(16) : B.USVarChar(Message) : B.BVarChar("standin") : B.BVarChar("") : B.U32(1)
         Token(&HAA, B)
@@ -184,12 +184,14 @@ Class TdsSession
     Private Sub TransactionRequest(ByVal R As TdsReader)
         SkipHeaders(R)
         Dim Request As Integer = R.U16()
+        ' A transaction or savepoint name goes with its length in bytes.
+        Dim Name As String = ""
+        If Request <> 5 AndAlso R.Remaining > 0 Then Name = R.Unicode(R.U8() \ 2)
         Select Case Request
             Case 5
                 If Tx Is Nothing Then Tx = Pg.BeginTransaction() : TxNumber += 1
                 EnvChange(8, Descriptor, New Byte() {})
             Case 7, 8
-                Dim Name As String = R.BVarChar()
                 If Request = 8 AndAlso Name <> "" AndAlso Tx IsNot Nothing Then
                     Tx.Rollback(Name)
                 Else
@@ -204,7 +206,7 @@ Class TdsSession
                     End If
                 End If
             Case 9
-                If Tx IsNot Nothing Then Tx.Save(R.BVarChar())
+                If Tx IsNot Nothing Then Tx.Save(Name)
             Case Else
                 Throw New NotSupportedException("transaction request " & Request.ToString)
         End Select
@@ -303,7 +305,9 @@ Class TdsSession
             S = CDate(V).ToString("yyyy-MM-dd HH:mm:ss.ffffff", CultureInfo.InvariantCulture)
         ElseIf TypeOf V Is Boolean Then
             S = If(CBool(V), "1", "0")
-        ElseIf TypeOf V Is Double OrElse TypeOf V Is Single Then
+        ElseIf TypeOf V Is Single Then
+            S = CSng(V).ToString("R", CultureInfo.InvariantCulture)
+        ElseIf TypeOf V Is Double Then
             S = CDbl(V).ToString("R", CultureInfo.InvariantCulture)
         ElseIf TypeOf V Is Byte() Then
             S = "\x" & BitConverter.ToString(CType(V, Byte())).Replace("-", "")
@@ -320,11 +324,14 @@ Class TdsSession
     Private Function Guarded(ByVal Work As Action, ByVal Sql As String, ByVal DoneCode As Integer) As Boolean
         If Trace Then Console.WriteLine("sql: " & Sql)
         If Tx IsNot Nothing Then Tx.Save("standin")
+        Dim Mark As Long = Output.Length, PendingMark() As Long = Pending
         Try
             Work()
             If Tx IsNot Nothing Then Tx.Release("standin")
             Return True
         Catch Ex As Exception
+            ' What PostgreSQL rolled back is not reported either.
+            Output.SetLength(Mark) : Pending = PendingMark
             If Tx IsNot Nothing Then Tx.Rollback("standin")
             Fail(Ex, DoneCode, Sql)
             Return False
@@ -378,12 +385,13 @@ Class TdsSession
         For K As Integer = 0 To Columns.Count - 1
             Dim C As Schema.NpgsqlDbColumn = Columns(K)
             Types.Add(TdsType.ForColumn(C, Rows, K))
+            Dim Name As String = Rdr.GetName(K)
             ' Flags: nullable (1); updatability "unknown" (8) for a column of a base table (SqlClient
             ' takes only that bit of the two: 0 there means read-only).
             Output.U32(0)
             Output.U16(If(If(C.AllowDBNull, True), 1, 0) Or If(KeyInfo AndAlso Not String.IsNullOrEmpty(C.BaseTableName), 8, 0))
             Types(K).WriteInfo(Output)
-            Output.BVarChar(C.ColumnName)
+            Output.BVarChar(If(Name = "?column?", "", Name))
         Next
         If KeyInfo Then
             Dim Names As New TdsWriter, Info As New TdsWriter
@@ -392,7 +400,7 @@ Class TdsSession
             Next
             For K As Integer = 0 To Columns.Count - 1
                 Dim C As Schema.NpgsqlDbColumn = Columns(K)
-                Dim Different As Boolean = Not String.IsNullOrEmpty(C.BaseColumnName) AndAlso C.BaseColumnName <> C.ColumnName
+                Dim Different As Boolean = Not String.IsNullOrEmpty(C.BaseColumnName) AndAlso C.BaseColumnName <> Rdr.GetName(K)
                 ' Status: expression (4) without a table, key (8), different name (&H20).
                 Info.U8(K + 1) : Info.U8(Tables.IndexOf(C.BaseTableName) + 1)
                 Info.U8(If(Tables.Contains(C.BaseTableName), 0, 4) Or If(If(C.IsKey, False), 8, 0) Or If(Different, &H20, 0))
