@@ -179,9 +179,10 @@ Namespace C1.Win.C1FlexGrid
             Else
                 Rows(mEditRow)(mEditCol) = ed.Text
             End If
+            Dim hadFocus As Boolean = ed.ContainsFocus
             Controls.Remove(ed)
             ed.Dispose()
-            Focus()
+            If hadFocus Then Focus()
             RaiseEvent AfterEdit(Me, New RowColEventArgs(mEditRow, mEditCol))
         End Sub
 
@@ -189,9 +190,10 @@ Namespace C1.Win.C1FlexGrid
             Dim ed As Control = mEditor
             If ed Is Nothing Then Exit Sub
             mEditor = Nothing
+            Dim hadFocus As Boolean = ed.ContainsFocus
             Controls.Remove(ed)
             ed.Dispose()
-            Focus()
+            If hadFocus Then Focus()
         End Sub
 
         Private Function StartEditing(ByVal row As Integer, ByVal col As Integer, ByVal typed As String) As Boolean
@@ -300,12 +302,21 @@ Namespace C1.Win.C1FlexGrid
             End If
             If col >= 1 Then
                 If col < mLeftCol Then mLeftCol = col
-                Do While mLeftCol < col AndAlso GetCellRect(0, col).Right > ClientSize.Width
+                Do While mLeftCol < col AndAlso ClientSize.Width > 0 AndAlso ColumnRight(col) > ClientSize.Width
                     mLeftCol += 1
                 Loop
             End If
             Invalidate()
         End Sub
+
+        ''' <summary>Right edge of a column when the columns from mLeftCol on are laid out unclipped.</summary>
+        Private Function ColumnRight(ByVal col As Integer) As Integer
+            Dim x As Integer = 0
+            For c As Integer = 0 To col
+                If Cols(c).Visible AndAlso (c = 0 OrElse c >= mLeftCol) Then x += Cols(c).Width
+            Next
+            Return x
+        End Function
 
         Protected Overrides Function IsInputKey(ByVal keyData As Keys) As Boolean
             Select Case keyData And Keys.KeyCode
