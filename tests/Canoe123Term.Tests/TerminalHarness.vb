@@ -11,20 +11,29 @@ Public NotInheritable Class TerminalHarness
     Implements IDisposable
 
     Private mForm As frmTerminal
+    Private mError As Exception
     Private ReadOnly mThread As Thread
 
     ''' <summary>Creates the main window as the program does (My.Forms) and shows it.</summary>
     Public Sub New()
         Dim shown As New ManualResetEventSlim(False)
         mThread = New Thread(Sub()
-                                 mForm = Global.Canoe123Term.My.MyProject.Forms.frmTerminal
-                                 AddHandler mForm.Shown, Sub() shown.Set()
-                                 Application.Run(mForm)
+                                 ' An error on the UI thread fails the test instead of opening a dialog.
+                                 AddHandler Application.ThreadException, Sub(s, e) mError = If(mError, e.Exception)
+                                 Try
+                                     mForm = Global.Canoe123Term.My.MyProject.Forms.frmTerminal
+                                     AddHandler mForm.Shown, Sub() shown.Set()
+                                     Application.Run(mForm)
+                                 Catch ex As Exception
+                                     mError = ex
+                                     shown.Set()
+                                 End Try
                              End Sub)
         mThread.SetApartmentState(ApartmentState.STA)
         mThread.IsBackground = True
         mThread.Start()
         If Not shown.Wait(30000) Then Throw New TimeoutException("frmTerminal did not show")
+        If mError IsNot Nothing Then Throw New Exception("frmTerminal failed to start", mError)
     End Sub
 
     Public ReadOnly Property Form As frmTerminal
@@ -75,7 +84,7 @@ Public NotInheritable Class TerminalHarness
 
     ''' <summary>Closes the window, answering its question (Quit?) with the given button; True when it closed.</summary>
     Public Function Close(Optional ByVal answer As DialogResult = DialogResult.Yes) As Boolean
-        If mForm.IsDisposed Then Return True
+        If mForm Is Nothing OrElse mForm.IsDisposed Then Return True
         Invoke(Sub()
                    Dim answering As New System.Windows.Forms.Timer With {.Interval = 200}
                    AddHandler answering.Tick, Sub()
@@ -92,5 +101,6 @@ Public NotInheritable Class TerminalHarness
 
     Public Sub Dispose() Implements IDisposable.Dispose
         If Not Close() Then Invoke(Sub() mForm.Dispose())
+        If mError IsNot Nothing Then Throw New Exception("Error on the UI thread", mError)
     End Sub
 End Class
