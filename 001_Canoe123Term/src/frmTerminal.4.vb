@@ -91,7 +91,7 @@ Partial Public Class frmTerminal
                                             'Fill gate-scores behind the clock...
                                             For iRaceGate As Integer = 0 To Participant.Attributes("Gates").Value.Split(",").Length - 1
                                                 r = gridOnCourse.GetCellRange(Position, iFirstGate + iRaceGate)
-                                                If r.Style IsNot Nothing AndAlso r.Style.Name.IndexOf("Temp") = -1 Then
+                                                If r.Style Is Nothing OrElse r.Style.Name.IndexOf("Temp") = -1 Then
                                                     gridOnCourse(Position, iFirstGate + iRaceGate) = Participant.Attributes("Gates").Value.Split(",")(iRaceGate)
                                                 End If
                                                 If Participant.Attributes("Gates").Value.Split(",")(iRaceGate) = "0" Then
