@@ -171,29 +171,24 @@ Namespace C1.Win.C1FlexGrid
 
         ''' <summary>Stores the open editor's value and raises AfterEdit.</summary>
         Public Sub FinishEditing()
+            CloseEditor(True)
+        End Sub
+
+        ''' <summary>Removes the open editor, storing its value and raising AfterEdit when store is True.</summary>
+        Private Sub CloseEditor(ByVal store As Boolean)
             Dim ed As Control = mEditor
             If ed Is Nothing Then Exit Sub
             mEditor = Nothing
-            If TypeOf ed Is ComboBox Then
+            If store AndAlso TypeOf ed Is ComboBox Then
                 If CType(ed, ComboBox).SelectedItem IsNot Nothing Then Rows(mEditRow)(mEditCol) = CType(ed, ComboBox).SelectedItem
-            Else
+            ElseIf store Then
                 Rows(mEditRow)(mEditCol) = ed.Text
             End If
             Dim hadFocus As Boolean = ed.ContainsFocus
             Controls.Remove(ed)
             ed.Dispose()
             If hadFocus Then Focus()
-            RaiseEvent AfterEdit(Me, New RowColEventArgs(mEditRow, mEditCol))
-        End Sub
-
-        Private Sub CancelEditing()
-            Dim ed As Control = mEditor
-            If ed Is Nothing Then Exit Sub
-            mEditor = Nothing
-            Dim hadFocus As Boolean = ed.ContainsFocus
-            Controls.Remove(ed)
-            ed.Dispose()
-            If hadFocus Then Focus()
+            If store Then RaiseEvent AfterEdit(Me, New RowColEventArgs(mEditRow, mEditCol))
         End Sub
 
         Private Function StartEditing(ByVal row As Integer, ByVal col As Integer, ByVal typed As String) As Boolean
@@ -237,13 +232,13 @@ Namespace C1.Win.C1FlexGrid
                 FinishEditing()
             ElseIf e.KeyCode = Keys.Escape Then
                 e.Handled = True
-                CancelEditing()
+                CloseEditor(False)
             End If
         End Sub
 
         Friend Sub RowsChanged()
             If mRow >= Rows.Count Then mRow = Rows.Count - 1
-            If mEditor IsNot Nothing AndAlso mEditRow >= Rows.Count Then CancelEditing()
+            If mEditor IsNot Nothing AndAlso mEditRow >= Rows.Count Then CloseEditor(False)
             Invalidate()
         End Sub
 
