@@ -335,6 +335,8 @@ Partial Class frmTerminal
         '
         Me.toolAddBib.Name = "toolAddBib"
         Me.toolAddBib.Size = New System.Drawing.Size(40, 25)
+        ' Mono sizes an empty toolbar text box to its text, i.e. to nothing, unless its box has a minimum width.
+        Me.toolAddBib.TextBox.MinimumSize = New System.Drawing.Size(40, 0)
         Me.toolAddBib.TextBoxTextAlign = System.Windows.Forms.HorizontalAlignment.Right
         '
         'toolRaceDelete

@@ -280,6 +280,7 @@ Public Class TerminalJobTests
     <Fact>
     Public Sub T19_AddBibBox_SendsAddBibOnCourseOnEnter()
         Start()
+        Assert.True(H.Invoke(Function() F.toolAddBib.TextBox.Width) >= 40)
         H.Invoke(Sub() F.toolAddBib.Text = " 3")
         H.PressKey(F.toolAddBib.TextBox, Keys.D3, "3"c)
         H.Invoke(Sub() F.toolAddBib.Text &= "3 ")
