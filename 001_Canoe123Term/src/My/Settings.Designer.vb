@@ -21,6 +21,10 @@ Namespace My
         <Global.System.Diagnostics.DebuggerNonUserCodeAttribute(), Global.System.ComponentModel.EditorBrowsableAttribute(Global.System.ComponentModel.EditorBrowsableState.Advanced)> _
         Private Shared Sub AutoSaveSettings(ByVal sender As Global.System.Object, ByVal e As Global.System.EventArgs)
             If My.Application.SaveMySettingsOnExit Then
+                ' Mono saves a string setting that still holds its default as empty; set again, it is saved.
+                For Each Value As Global.System.Configuration.SettingsPropertyValue In My.Settings.PropertyValues
+                    Value.PropertyValue = Value.PropertyValue
+                Next
                 My.Settings.Save()
             End If
         End Sub
