@@ -151,7 +151,7 @@ Namespace C1.Win.C1FlexGrid
         End Sub
 
         ''' <summary>Screen area of a cell in client coordinates (empty when scrolled out of view).</summary>
-        Public Function GetCellRect(ByVal row As Integer, ByVal col As Integer) As Rectangle
+        Friend Function GetCellRect(ByVal row As Integer, ByVal col As Integer) As Rectangle
             Dim y As Integer = RowTop(row)
             If y < 0 Then Return Rectangle.Empty
             For Each cw As Rectangle In ColumnLayout()
@@ -160,17 +160,8 @@ Namespace C1.Win.C1FlexGrid
             Return Rectangle.Empty
         End Function
 
-        ''' <summary>
-        ''' Starts editing a cell as typing, F2 or Enter does: BeforeEdit, then a Boolean cell is
-        ''' toggled at once, any other gets a text box (a drop-down list when ComboList is set).
-        ''' Returns False when the edit is not allowed or cancelled.
-        ''' </summary>
-        Public Function StartEditing(ByVal row As Integer, ByVal col As Integer) As Boolean
-            Return StartEditing(row, col, Nothing)
-        End Function
-
         ''' <summary>Stores the open editor's value and raises AfterEdit.</summary>
-        Public Sub FinishEditing()
+        Private Sub FinishEditing()
             CloseEditor(True)
         End Sub
 
@@ -191,6 +182,10 @@ Namespace C1.Win.C1FlexGrid
             If store Then RaiseEvent AfterEdit(Me, New RowColEventArgs(mEditRow, mEditCol))
         End Sub
 
+        ''' <summary>
+        ''' Starts editing a cell as typing, F2 or Enter does: BeforeEdit, then a Boolean cell is
+        ''' toggled at once, any other gets a text box (a drop-down list when ComboList is set).
+        ''' </summary>
         Private Function StartEditing(ByVal row As Integer, ByVal col As Integer, ByVal typed As String) As Boolean
             FinishEditing()
             If Not AllowEditing OrElse row < 1 OrElse col < 1 OrElse row >= Rows.Count OrElse col >= Cols.Count Then Return False
@@ -333,7 +328,7 @@ Namespace C1.Win.C1FlexGrid
                         c += If(e.KeyCode = Keys.Left, -1, 1)
                     Loop While c >= 1 AndAlso c < Cols.Count AndAlso Not Cols(c).Visible
                     If c >= 1 AndAlso c < Cols.Count Then Col = c
-                Case Keys.F2, Keys.Enter : StartEditing(mRow, mCol)
+                Case Keys.F2, Keys.Enter : StartEditing(mRow, mCol, Nothing)
             End Select
             MyBase.OnKeyDown(e)
         End Sub
@@ -355,7 +350,7 @@ Namespace C1.Win.C1FlexGrid
                 mRow = hit.X
                 mCol = hit.Y
                 ShowCell(mRow, mCol)
-                If e.Button = MouseButtons.Left AndAlso Cols(mCol).DataType Is GetType(Boolean) Then StartEditing(mRow, mCol)
+                If e.Button = MouseButtons.Left AndAlso Cols(mCol).DataType Is GetType(Boolean) Then StartEditing(mRow, mCol, Nothing)
             End If
             MyBase.OnMouseDown(e)
         End Sub
