@@ -51,12 +51,6 @@ Public NotInheritable Class TerminalHarness
         mForm.Invoke(action)
     End Sub
 
-    ''' <summary>Lets queued window messages and timers run for a while.</summary>
-    Public Sub Wait(ByVal milliseconds As Integer)
-        Thread.Sleep(milliseconds)
-        Invoke(Sub() Application.DoEvents())
-    End Sub
-
     ''' <summary>Calls a control's protected input handler (OnKeyDown, OnMouseDown, OnClick ...) on the UI thread.</summary>
     Public Shared Sub Raise(ByVal target As Control, ByVal handler As String, ByVal e As EventArgs)
         GetType(Control).GetMethod(handler, BindingFlags.Instance Or BindingFlags.NonPublic, Nothing, {e.GetType}, Nothing).Invoke(target, {e})
