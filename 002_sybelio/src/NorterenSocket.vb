@@ -21,6 +21,8 @@ Public Class NorterenSocket
     Private mRemoteEP As Net.IPEndPoint
     Private mDecoder As Text.Decoder
     Private mState As NorterenSocketStateObject
+    Private mLocalEP As Net.IPEndPoint
+    Private Const RECONNECT_PAUSE As Integer = 2000 ' ms
 
     ''' <param name="TXDelay">Every caller passes 0: what is sent goes out at once.</param>
     Public Sub New(PortType As PortTypes, LocalAdapter As String, LocalPort As Integer, RemoteHost As String, RemotePort As Integer, RXBufferSize As Integer, TXDelay As Integer, Separator As String)
@@ -53,44 +55,81 @@ Public Class NorterenSocket
     End Function
 
     Public Sub Open()
-        Dim S As Net.Sockets.Socket
         Dim Local As Net.IPAddress = Net.IPAddress.Any
         ' "localhost" (or no adapter) stands for this machine, so all of its adapters listen.
         If mLocalAdapter <> "" AndAlso mLocalAdapter <> "localhost" Then Local = Resolve(mLocalAdapter)
+        mLocalEP = New Net.IPEndPoint(Local, mLocalPort)
+        If mRemoteHost <> "" Then mRemoteEP = New Net.IPEndPoint(Resolve(mRemoteHost), mRemotePort)
+        mState = NewState()
+        If mPortType = PortTypes.TCPClient Then
+            mState.workSocket.BeginConnect(mRemoteEP, AddressOf Connected, mState)
+        ElseIf mPortType = PortTypes.UDPReceiver Then
+            BeginReceive(mState)
+        End If
+    End Sub
+
+    Private Function NewState() As NorterenSocketStateObject
+        Dim S As Net.Sockets.Socket
         If mPortType = PortTypes.TCPClient Then
             S = New Net.Sockets.Socket(Net.Sockets.AddressFamily.InterNetwork, Net.Sockets.SocketType.Stream, Net.Sockets.ProtocolType.Tcp)
         Else
             S = New Net.Sockets.Socket(Net.Sockets.AddressFamily.InterNetwork, Net.Sockets.SocketType.Dgram, Net.Sockets.ProtocolType.Udp)
             S.EnableBroadcast = True
         End If
-        S.Bind(New Net.IPEndPoint(Local, mLocalPort))
-        If mRemoteHost <> "" Then mRemoteEP = New Net.IPEndPoint(Resolve(mRemoteHost), mRemotePort)
+        S.Bind(mLocalEP)
         mDecoder = TextEncoding().GetDecoder()
-        mState = New NorterenSocketStateObject With {.workSocket = S, .buffer = New Byte(Math.Max(mRXBufferSize, 1) - 1) {}}
-        If mPortType = PortTypes.TCPClient Then
-            S.BeginConnect(mRemoteEP, AddressOf Connected, mState)
-        ElseIf mPortType = PortTypes.UDPReceiver Then
-            BeginReceive(mState)
-        End If
-    End Sub
+        Return New NorterenSocketStateObject With {.workSocket = S, .buffer = New Byte(Math.Max(mRXBufferSize, 1) - 1) {}}
+    End Function
 
     Public Sub Close()
-        If mState Is Nothing Then Exit Sub
-        mState.workSocket.Close()
-        mState = Nothing
+        SyncLock Me
+            If mState Is Nothing Then Exit Sub
+            mState.workSocket.Close()
+            mState = Nothing
+        End SyncLock
     End Sub
 
     ''' <summary>
     ''' Sends the text as it is (the caller adds the separator): one datagram to RemoteHost:RemotePort,
-    ''' or onto the TCP connection.
+    ''' or onto the TCP connection. While the socket is closed or the TCP connection is down, the text
+    ''' is lost, as a datagram to nobody is.
     ''' </summary>
     Public Sub Send(Data As String)
+        Dim State As NorterenSocketStateObject = mState
         Dim B() As Byte = TextEncoding().GetBytes(Data)
+        If State Is Nothing Then Exit Sub
         If mPortType = PortTypes.TCPClient Then
-            mState.workSocket.Send(B)
+            Try
+                State.workSocket.Send(B)
+            Catch ex As Exception When TypeOf ex Is Net.Sockets.SocketException OrElse TypeOf ex Is ObjectDisposedException
+                ' Not connected, or closed for a new try.
+            End Try
         Else
-            mState.workSocket.SendTo(B, mRemoteEP)
+            State.workSocket.SendTo(B, mRemoteEP)
         End If
+    End Sub
+
+    ''' <summary>
+    ''' A TCP connection that was refused or has ended is tried again on a new socket after a pause,
+    ''' until Close is called.
+    ''' </summary>
+    Private Sub Reconnect(State As NorterenSocketStateObject)
+        Do
+            State.workSocket.Close()
+            Threading.Thread.Sleep(RECONNECT_PAUSE)
+            SyncLock Me
+                If mState IsNot State Then Exit Sub ' closed meanwhile
+                State = NewState()
+                mState = State
+            End SyncLock
+            Try
+                State.workSocket.Connect(mRemoteEP)
+                BeginReceive(State)
+                Exit Sub
+            Catch ex As Exception
+                ' Refused, unreachable or closed meanwhile: tried again.
+            End Try
+        Loop
     End Sub
 
     Private Sub Connected(ar As IAsyncResult)
@@ -99,7 +138,8 @@ Public Class NorterenSocket
             State.workSocket.EndConnect(ar)
             BeginReceive(State)
         Catch ex As Exception
-            ' Refused, unreachable or closed meanwhile: the connection stays down.
+            ' Refused, unreachable or closed meanwhile.
+            Reconnect(State)
         End Try
     End Sub
 
@@ -113,9 +153,14 @@ Public Class NorterenSocket
         Try
             N = State.workSocket.EndReceive(ar)
         Catch ex As Exception
-            Exit Sub ' closed
+            ' Closed, or the TCP connection broke.
+            If mPortType = PortTypes.TCPClient Then Reconnect(State)
+            Exit Sub
         End Try
-        If N = 0 AndAlso mPortType = PortTypes.TCPClient Then Exit Sub ' the peer closed the connection
+        If N = 0 AndAlso mPortType = PortTypes.TCPClient Then
+            Reconnect(State) ' the peer closed the connection
+            Exit Sub
+        End If
         ' The decoder keeps a character that is split over two reads until its second part comes.
         Dim C(mDecoder.GetCharCount(State.buffer, 0, N)) As Char
         State.RXBuffer.Append(C, 0, mDecoder.GetChars(State.buffer, 0, N, C, 0))

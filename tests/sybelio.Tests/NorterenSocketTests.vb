@@ -88,4 +88,30 @@ Public Class NorterenSocketTests
         Assert.Equal("A", NextInput())
         RX.Close()
     End Sub
+
+    <Fact>
+    Public Sub TcpClientConnectsWhenTheHostComesUpAndAgainAfterItCloses()
+        Dim Listener As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
+        Listener.Start()
+        Dim Port As Integer = CType(Listener.LocalEndpoint, Net.IPEndPoint).Port
+        Listener.Stop()
+        Dim TCP As New NorterenSocket(PortTypes.TCPClient, "localhost", 0, "127.0.0.1", Port, 16384, 0, "|")
+        TCP.InputDelegate = AddressOf Input
+        TCP.StreamEncoding = StreamEncodings.UTF8
+        TCP.Open()
+        TCP.Send("<AddBibOnCourse Bib=""1""/>|") ' refused: lost, not thrown
+        Listener = New Net.Sockets.TcpListener(Net.IPAddress.Loopback, Port)
+        Listener.Start()
+        For Each Round As String In {"1", "2"}
+            Dim Accept As Threading.Tasks.Task(Of Net.Sockets.TcpClient) = Listener.AcceptTcpClientAsync()
+            Assert.True(Accept.Wait(10000), "not connected in round " & Round)
+            Using Peer As Net.Sockets.TcpClient = Accept.Result
+                Dim B() As Byte = Text.Encoding.UTF8.GetBytes("<TimeOfDay>" & Round & "</TimeOfDay>|")
+                Peer.GetStream().Write(B, 0, B.Length)
+                Assert.Equal("<TimeOfDay>" & Round & "</TimeOfDay>", NextInput())
+            End Using ' the host's side ends the connection
+        Next
+        TCP.Close()
+        Listener.Stop()
+    End Sub
 End Class
