@@ -96,8 +96,8 @@ Public Class NorterenSocket
     ''' </summary>
     Public Sub Send(Data As String)
         Dim State As NorterenSocketStateObject = mState
-        Dim B() As Byte = TextEncoding().GetBytes(Data)
         If State Is Nothing Then Exit Sub
+        Dim B() As Byte = TextEncoding().GetBytes(Data)
         If mPortType = PortTypes.TCPClient Then
             Try
                 State.workSocket.Send(B)
