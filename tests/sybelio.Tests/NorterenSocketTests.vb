@@ -5,12 +5,19 @@ Public Class NorterenSocketTests
         mInbox.Add(Data)
     End Sub
 
-    Private Function Receiver(Port As Integer) As NorterenSocket
-        Dim S As New NorterenSocket(PortTypes.UDPReceiver, "localhost", Port, "", 0, 16384, 0, "|")
+    Private Function Opened(S As NorterenSocket) As NorterenSocket
         S.InputDelegate = AddressOf Input
         S.StreamEncoding = StreamEncodings.UTF8
         S.Open()
         Return S
+    End Function
+
+    Private Function Receiver(Port As Integer) As NorterenSocket
+        Return Opened(New NorterenSocket(PortTypes.UDPReceiver, "localhost", Port, "", 0, 16384, 0, "|"))
+    End Function
+
+    Private Function TcpClient(Port As Integer) As NorterenSocket
+        Return Opened(New NorterenSocket(PortTypes.TCPClient, "localhost", 0, "127.0.0.1", Port, 16384, 0, "|"))
     End Function
 
     Private Function NextInput() As String
@@ -39,10 +46,7 @@ Public Class NorterenSocketTests
 
         Dim Listener As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
         Listener.Start()
-        Dim TCP As New NorterenSocket(PortTypes.TCPClient, "localhost", 0, "127.0.0.1", CType(Listener.LocalEndpoint, Net.IPEndPoint).Port, 16384, 0, "|")
-        TCP.InputDelegate = AddressOf Input
-        TCP.StreamEncoding = StreamEncodings.UTF8
-        TCP.Open()
+        Dim TCP As NorterenSocket = TcpClient(CType(Listener.LocalEndpoint, Net.IPEndPoint).Port)
         Using Peer As Net.Sockets.TcpClient = Listener.AcceptTcpClient()
             Dim Stream As IO.Stream = Peer.GetStream()
             Dim B() As Byte = Text.Encoding.UTF8.GetBytes("<TimeOfDay>10:00:00</TimeOfDay>|")
@@ -95,10 +99,7 @@ Public Class NorterenSocketTests
         Listener.Start()
         Dim Port As Integer = CType(Listener.LocalEndpoint, Net.IPEndPoint).Port
         Listener.Stop()
-        Dim TCP As New NorterenSocket(PortTypes.TCPClient, "localhost", 0, "127.0.0.1", Port, 16384, 0, "|")
-        TCP.InputDelegate = AddressOf Input
-        TCP.StreamEncoding = StreamEncodings.UTF8
-        TCP.Open()
+        Dim TCP As NorterenSocket = TcpClient(Port)
         TCP.Send("<AddBibOnCourse Bib=""1""/>|") ' refused: lost, not thrown
         Listener = New Net.Sockets.TcpListener(Net.IPAddress.Loopback, Port)
         Listener.Start()
