@@ -58,7 +58,7 @@ Partial Public Class frmTerminal
                             Else
                                 gridOnCourse.Rows.Count = 1 + Total + MaxOnCourse
                             End If
-                            If Total = 0 Then Exit Sub
+                            If Total = 0 Then Continue For
                             If Position >= gridOnCourse.Rows.Count Then gridOnCourse.Rows.Count = Position + 1
                             gridOnCourse(Position, 0) = Position.ToString
                             For Each Participant As XmlNode In OnCourse.ChildNodes
@@ -163,6 +163,10 @@ Partial Public Class frmTerminal
                                                     mScheduledRaces.Add(Schedule.ChildNodes(j - 1).Attributes("ShortTitle").Value & " " & nbr.ToString(), Schedule.ChildNodes(j - 1).Attributes("RaceId").Value)
                                                     If RaceCombo.Length > 0 Then RaceCombo.Append("|")
                                                     RaceCombo.Append(Schedule.ChildNodes(j - 1).Attributes("ShortTitle").Value & " " & nbr.ToString())
+                                                    If CurrentRaceId = Schedule.ChildNodes(j - 1).Attributes("RaceId").Value Then _
+                                                     foundcurrent = True
+                                                    If My.Settings.AllowPenaltyControl Then _
+                                                     treeSchedule.Nodes.Add(Schedule.ChildNodes(j - 1).Attributes("RaceId").Value, Schedule.ChildNodes(j - 1).Attributes("ShortTitle").Value & " " & nbr.ToString())
                                                     found = True
                                                 Catch ex2 As Exception
                                                     'try again

@@ -59,6 +59,13 @@ Partial Public Class frmTerminal
 
                 GateIndx = gridControl.Cols("GATE1").Index
 
+                ' Rows are reused for the same race, so gate cells beyond this row's Gates text
+                ' lose the value and colour of the competitor who had the row before.
+                For ColIndx = ri.Gates.Length \ 3 + 1 To MAX_GATES
+                    gridControl.Item(CurrRowIndx, GateIndx + ColIndx - 1) = ""
+                    gridControl.GetCellRange(CurrRowIndx, GateIndx + ColIndx - 1).Style = gridControl.Styles(0)
+                Next
+
                 ' Gates holds three padded characters per gate, so "  0  2 50" gives 0, 2 and 50
                 ' in consecutive columns from GATE1. A trailing group shorter than three
                 ' characters is dropped by the integer division.
@@ -272,6 +279,7 @@ Partial Public Class frmTerminal
                 .Cols("Pen").Width = CInt(grx.MeasureString("999", Font).Width)
                 .Cols("Time").Width = CInt(grx.MeasureString("9999.99", Font).Width)
                 .Cols("Total").Width = CInt(grx.MeasureString("9999.99", Font).Width)
+                grx.Dispose()
 
                 .Visible = True
 
@@ -406,6 +414,7 @@ Partial Public Class frmTerminal
                 .Cols("Pen").Width = CInt(grx.MeasureString("999", Font).Width)
                 .Cols("Time").Width = CInt(grx.MeasureString("9999.99", Font).Width)
                 .Cols("Total").Width = CInt(grx.MeasureString("9999.99", Font).Width)
+                grx.Dispose()
 
                 .Visible = True
 
@@ -459,8 +468,9 @@ Partial Public Class frmTerminal
 
                     ' Offset is the official time minus the impulse time, floored at zero, so
                     ' every impulse later than the official time shows 0. Rows are grouped by this
-                    ' formatted offset, not by the raw impulse time.
-                    scoreTime = New sybelio.RaceTime(OfficialTime.Value - gateTime.Value)
+                    ' formatted offset, not by the raw impulse time. With no official time set, the
+                    ' official time counts as 0.
+                    scoreTime = New sybelio.RaceTime(If(OfficialTime Is Nothing, 0, OfficialTime.Value) - gateTime.Value)
                     If scoreTime.Value < 0 Then scoreTime.Value = 0
                     gateTimeString = scoreTime.ToString(0)
 

@@ -252,9 +252,8 @@ Partial Public Class frmTerminal
                         Catch es As Exception
                         End Try
 
-                        ' Penalties add to the current value, e.g. 2 then 2 again sends "4".
-                        ' PenGate only redraws "0", "1", "2" and "50"; any other sum is sent but
-                        ' leaves the cell as it was.
+                        ' Penalties add to the current value, e.g. 2 then 2 again sends "4", and
+                        ' PenGate shows the sum in the cell.
                         Select Case e.KeyCode
                             Case Keys.NumPad1, Keys.D1
                                 'Pen 1
@@ -315,6 +314,10 @@ Partial Public Class frmTerminal
                     ElseIf Value = "50" Then
                         lCellRange.Style = Me.gridOnCourse.Styles("stTemp50")
                         Me.gridOnCourse(Row, lGate1Index + Gate - 1) = "50"
+                    Else
+                        ' A sum such as "4" or "52" is shown as sent, coloured as OnCourse colours it.
+                        lCellRange.Style = Me.gridOnCourse.Styles(If(Value = "4" Or Value = "6", "stTemp2", "stTemp50"))
+                        Me.gridOnCourse(Row, lGate1Index + Gate - 1) = Value
                     End If
                 End If
 
@@ -322,7 +325,7 @@ Partial Public Class frmTerminal
                 'Do nothing if this doesn´t work
             End Try
 
-            ' Send failures are swallowed here and never reach LogError.
+            ' A send failure is logged; the cell keeps its temporary colour.
             Try
                 'Build document
                 Dim lDoc As XmlDocument = New XmlDocument
@@ -344,7 +347,7 @@ Partial Public Class frmTerminal
                 If mTXSocket IsNot Nothing Then mTXSocket.Send(lDoc.OuterXml + "|")
 
             Catch ex As Exception
-                'Do nothing if this doesn´t work
+                LogError("PenGate", ex)
             End Try
         Catch ex As Exception
             LogError("PenGate", ex)

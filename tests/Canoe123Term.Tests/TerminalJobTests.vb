@@ -126,6 +126,10 @@ Public Class TerminalJobTests
         H.ClickCell(OnCourse, 2, Col(OnCourse, "RACE"))
         H.PressKey(OnCourse, Keys.F2)
         H.Invoke(Sub() Assert.Equal({"K1M Heat 1", "C1W Heat 1"}, CType(OnCourse.Controls(0), ComboBox).Items.Cast(Of String)))
+        ' A short title used twice gets a number, and both races stay in the tree.
+        Send(SCHEDULE.Replace("K1M Heat 1", "Heat 1").Replace("C1W Heat 1", "Heat 1"))
+        WaitUntil(Function() F.treeSchedule.Nodes(0).Text = "Heat 1")
+        H.Invoke(Sub() Assert.Equal({"K1M-1 Heat 1", "C1W-1 Heat 1 2"}, F.treeSchedule.Nodes.Cast(Of TreeNode).Select(Function(N) N.Name & " " & N.Text)))
     End Sub
 
     <Fact>
@@ -142,6 +146,11 @@ Public Class TerminalJobTests
                      {"RACEID", "BIB", "NAME", "NOC", "PEN", "TIME", "TOTAL", "GATE3"}.Select(Function(C) Cell(G, 1, C)))
         Assert.Equal("Rossi Luca", Cell(G, 2, "NAME"))
         Assert.Equal({"stScore0", "stScore2", "stScore50"}, {"GATE1", "GATE2", "GATE3"}.Select(Function(C) StyleName(G, 1, C)))
+        ' The rows change places and row 1 now has fewer gates: the gates past them are emptied.
+        Send("<Results RaceId=""K1M-1"" MainTitle=""K1 Men"" SubTitle=""Heat 1""><Row Number=""1""><Participant StartOrder=""1"" Bib=""14"" Name=""Rossi Luca"" Club=""CC"" Nat=""ITA""/><Result Type=""T"" Rank=""1"" Pen=""0"" Time=""97.10"" Total=""97.10"" Gates=""  0""/></Row></Results>")
+        WaitUntil(Function() CStr(G(1, "BIB")) = "14")
+        Assert.Equal({"0", "", ""}, {"GATE1", "GATE2", "GATE3"}.Select(Function(C) Cell(G, 1, C)))
+        Assert.Equal({"stScore0", "Normal", "Normal"}, {"GATE1", "GATE2", "GATE3"}.Select(Function(C) StyleName(G, 1, C)))
     End Sub
 
     <Fact>
@@ -205,8 +214,8 @@ Public Class TerminalJobTests
         For Each K As Keys In {Keys.D2, Keys.D2, Keys.D5, Keys.D0, Keys.D1}
             H.PressKey(OnCourse, K, ChrW(K))
         Next
-        ' The cell shows 2 until 0 clears it, so the second 2 sends 4 and 5 adds 50 to 2.
-        For Each Value As String In {"2", "4", "52", "0", "1"}
+        ' The cell shows each sum it sends, so the second 2 sends 4 and 5 adds 50 to 4.
+        For Each Value As String In {"2", "4", "54", "0", "1"}
             Assert.Equal(Sent("<Scoring Bib=""12""><Penalty Gate=""4"" Value=""" & Value & """ /></Scoring>"), Host.Receive())
         Next
         Assert.Equal("1", Cell(OnCourse, 1, "GATE4"))
