@@ -67,7 +67,7 @@ Public Class ASCIIBinary
     Public Const EOH As Integer = 4
     Public Const ENQ As Integer = 5
     Public Const ACK As Integer = 6
-    Public Const NAK As Integer = 7
+    Public Const NAK As Integer = 21
     Public Const LF As Integer = 10
     Public Const CR As Integer = 13
     Public Const SI As Integer = 15

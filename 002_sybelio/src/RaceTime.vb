@@ -163,14 +163,15 @@ Imports System.Text
     ''' <remarks>gibt Tausendstelzeit-Anzeigestring als Punktzahl zurück</remarks>
     Function ToPoints(ByVal Preci As Integer) As String
         Dim Millis As String
-        ' Example: 12345 with Preci 2 gives "12.34"; digits past Preci are cut. Preci above 3
-        ' makes Substring throw.
-        ToPoints = (Me.mValue \ 1000).ToString
-        Millis = (Me.mValue Mod 1000).ToString.PadLeft(3, "0"c)
+        ' Example: 12345 with Preci 2 gives "12.34"; digits past Preci are cut. A negative value
+        ' gets one leading "-", so -1230 gives "-1.23". Preci above 3 makes Substring throw.
+        ToPoints = (Math.Abs(Me.mValue) \ 1000).ToString
+        Millis = (Math.Abs(Me.mValue) Mod 1000).ToString.PadLeft(3, "0"c)
 
         If Preci > 0 Then
             ToPoints &= "." & Millis.Substring(0, Preci)
         End If
+        If Me.mValue < 0 Then ToPoints = "-" & ToPoints
 
     End Function 'ToPoints(ByVal Preci As Integer) As String
 
@@ -424,7 +425,8 @@ Imports System.Text
     ''' <returns></returns>
     Shared Function TicksNow() As Integer
         'Aktuelle Uhrzeit der Maschine in Millisekunden eingeben
-        Dim TS As New TimeSpan(0, Now.Hour, Now.Minute, Now.Second, Now.Millisecond)
+        Dim N As Date = Now ' one reading, so all parts come from the same instant
+        Dim TS As New TimeSpan(0, N.Hour, N.Minute, N.Second, N.Millisecond)
         ' Milliseconds since local midnight, at most 86399999, which fits an Int32.
         Return CInt(TS.Ticks / TimeSpan.TicksPerMillisecond)
     End Function 'TicksNow() As Integer

@@ -599,7 +599,7 @@ Public Class SportDB
 
     ''' <summary>
     ''' Loads all races of one event, shaped like the date-range overload. The caller's connection
-    ''' stays open; one created here is closed on success.
+    ''' stays open; one created here is closed again.
     ''' </summary>
     Public Shared Function Schedule(ByVal EventID As String, Optional ByRef UseThisConnection As SqlClient.SqlConnection = Nothing) As DataSet
         Dim DS As DataSet
@@ -637,6 +637,7 @@ Public Class SportDB
             If UseThisConnection Is Nothing Then SQLConn.Close()
         Catch ex As Exception
             LastError = ex.Message
+            If UseThisConnection Is Nothing Then SQLConn.Close()
         End Try
 
         Return DS
@@ -804,6 +805,7 @@ Public Class SportDB
             Return DS
         Catch ex As Exception
             LastError = ex.Message
+            If KeepOpen AndAlso SQLConn IsNot Nothing Then SQLConn.Close()
         End Try
 
         Return Nothing
@@ -1088,7 +1090,8 @@ Public Class SportDB
 
             ' Month and day are compared separately. Example: an event from 5 to 12 Dec 2008
             ' matches birthdays with month 12 and day 5 to 12. Age is 2008 minus the birth year,
-            ' the age reached during that year.
+            ' the age reached during that year. An event across two months, e.g. 28 Nov to 3 Dec,
+            ' reads the first month from its start day, then the second month up to its end day.
             DA = New SqlDataAdapter("select athletes.birthdate, (@CalcYear-year(athletes.birthdate)) as age, athletes.noc, athletes.reportfamilyname, athletes.reportgivenname from entries left outer join athletes on athletes.ibuid=entries.ibuid where eventid=@EventID and month(athletes.birthdate)>=@FromMonth and day(athletes.birthdate)>=@FromDay and month(athletes.birthdate)<=@ToMonth and day(athletes.birthdate)<=@ToDay and athletes.archivid<5 order by month(athletes.birthdate), day(athletes.birthdate), age", SQLConn)
             DA.SelectCommand.Parameters.Add(New SqlParameter("@FromMonth", SqlDbType.Int))
             DA.SelectCommand.Parameters.Add(New SqlParameter("@FromDay", SqlDbType.Int))
@@ -1107,6 +1110,17 @@ Public Class SportDB
             DA.SelectCommand.Parameters("@ToDay").Value = EndDate.Day
             DA.SelectCommand.Parameters("@CalcYear").Value = EndDate.Year
 
+            If StartDate.Month <> EndDate.Month Then
+                DA.SelectCommand.Parameters("@ToMonth").Value = StartDate.Month
+                DA.SelectCommand.Parameters("@ToDay").Value = 31
+                DA.SelectCommand.Parameters("@CalcYear").Value = StartDate.Year
+                DA.Fill(E, "Birthdays")
+                DA.SelectCommand.Parameters("@FromMonth").Value = EndDate.Month
+                DA.SelectCommand.Parameters("@FromDay").Value = 1
+                DA.SelectCommand.Parameters("@ToMonth").Value = EndDate.Month
+                DA.SelectCommand.Parameters("@ToDay").Value = EndDate.Day
+                DA.SelectCommand.Parameters("@CalcYear").Value = EndDate.Year
+            End If
             DA.Fill(E, "Birthdays")
             '--- nur max 1 in jedem Fall!
             DA = New SqlDataAdapter("select top 1 athletes.birthdate, athletes.noc, athletes.reportfamilyname, athletes.reportgivenname from entries left outer join athletes on athletes.ibuid=entries.ibuid where eventid=@EventID and birthdate is not null and entries.funcid='ATH' and athletes.genid='M' order by athletes.birthdate", SQLConn)
@@ -1226,8 +1240,10 @@ Public Class SportDB
                 Case "BT"    ' Biathlon
 
                     If Dr.Item("resId") IsNot DBNull.Value AndAlso CStr(Dr("resId")) <> "" Then
-                        ' resString with Nothing opens a new connection on each call.
-                        SB.Append(resString(CStr(Dr("resid")), 1, False, Nothing))
+                        ' resString opens a new connection on each call, and it is closed here.
+                        Dim ResConn As SqlConnection = Nothing
+                        SB.Append(resString(CStr(Dr("resid")), 1, False, ResConn))
+                        If ResConn IsNot Nothing Then ResConn.Close()
 
                     Else
                         SB.Append(CStr(Dr("category")) & " " & CStr(Dr("km")) & " km " & CStr(Dr("discipline")))
@@ -1565,7 +1581,7 @@ Public Class SportDB
             SB3.Length = 0
             ' Every athlete row, new or existing, is written again here. @p1..@pN follow DT's
             ' column order and @p0 carries the ibuid for the WHERE clause. A row whose UPDATE
-            ' fails is skipped without a message.
+            ' fails is skipped and reported in the returned text.
             SB3.Append("UPDATE ATHLETES SET ")
             For icol = 1 To DT.Columns.Count
                 If icol > 1 Then SB3.Append(", ")
@@ -1586,6 +1602,7 @@ Public Class SportDB
                 Try
                     x = CMD.ExecuteNonQuery
                 Catch ex As Exception
+                    SB.Append("Error while Updating Athlete Data:" & ex.Message & vbCrLf)
                 End Try
             Next
         End If
@@ -2227,8 +2244,8 @@ Public Class SportDB
 
     ''' <summary>
     ''' A bios id mapped to an athlete column returns that column from the first athlete row.
-    ''' Otherwise the value comes from the Bios row with the same id: a Boolean for type "B", the
-    ''' raw Data value for other types, Nothing when NULL or absent.
+    ''' Otherwise the value comes from the Bios row with the same id: a Boolean for type "B", an
+    ''' Integer for type "I", the raw Data value for other types, Nothing when NULL or absent.
     ''' </summary>
     Public Shared Function BiosData(ByVal BiosID As String, ByVal BD As DataSet) As Object
         Dim I As Integer
@@ -2241,7 +2258,7 @@ Public Class SportDB
                 Else
                     Dim J As Integer
                     For J = 1 To BD.Tables("BIOS").Rows.Count
-                        If BiosID.ToUpper = CStr(BD.Tables("Bios").Rows(J - 1).Item("BiosId")) Then
+                        If BiosID.ToUpper = CStr(BD.Tables("Bios").Rows(J - 1).Item("BiosId")).ToUpper Then
                             Select Case CStr(BD.Tables("BiosContents").Rows(I - 1).Item("DataType"))
                                 Case "B"
                                     If BD.Tables("Bios").Rows(J - 1).Item("bitData") Is DBNull.Value Then
@@ -2250,6 +2267,7 @@ Public Class SportDB
                                         Return CBool(BD.Tables("Bios").Rows(J - 1).Item("bitData"))
                                     End If
                                 Case "I"
+                                    If BD.Tables("Bios").Rows(J - 1).Item("Data") IsNot DBNull.Value Then Return CInt(BD.Tables("Bios").Rows(J - 1).Item("Data"))
                                 Case Else
                                     If BD.Tables("Bios").Rows(J - 1).Item("Data") Is DBNull.Value Then
                                         Return Nothing
@@ -2536,6 +2554,7 @@ Public Class SportDB
         End If
         DaBio.SelectCommand = CmdBio
         DaBio.Fill(DS, "Results")
+        SQLConn.Close()
 
         Return DS
     End Function
@@ -2606,6 +2625,7 @@ Public Class SportDB
         End If
         DaBio.SelectCommand = CmdBio
         DaBio.Fill(DS, "Competitions")
+        SQLConn.Close()
 
         Return DS
     End Function

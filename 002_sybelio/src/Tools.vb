@@ -17,6 +17,7 @@ Public Class Tools
             R.SetValue("Width", F.Width.ToString)
             R.SetValue("Height", F.Height.ToString)
         End If
+        R.Close()
 
     End Sub
 
@@ -43,18 +44,21 @@ Public Class Tools
         Else
             f.WindowState = FormWindowState.Maximized ' Falls keine Position gespeichert, volle Größe
         End If
+        R.Close()
     End Sub
 
     ' Saves a Setting (Path K = COMPANY/PROGRAM/SCREEN)
     Public Shared Sub SaveSetting(ByVal Path As String, ByVal Key As String, ByVal Value As String)
         Dim R As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.CurrentUser.CreateSubKey(Path)
         R.SetValue(Key, Value)
+        R.Close()
     End Sub
 
     ' Retrieves a Setting  (Path K = COMPANY/PROGRAM/SCREEN)
     Public Shared Function GetSetting(ByVal Path As String, ByVal Key As String, ByVal DefaultValue As String) As String
         Dim R As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.CurrentUser.CreateSubKey(Path)
-        Return R.GetValue(Key, DefaultValue)
+        GetSetting = R.GetValue(Key, DefaultValue)
+        R.Close()
     End Function
 
     ' Save Settings in XML Format
@@ -62,8 +66,11 @@ Public Class Tools
         Dim FileIO As System.IO.Stream
         Dim tmpSerializer As New System.Xml.Serialization.XmlSerializer(SettingsClass)
         FileIO = System.IO.File.Create(FileName)
-        tmpSerializer.Serialize(FileIO, Settings)
-        FileIO.Close()
+        Try
+            tmpSerializer.Serialize(FileIO, Settings)
+        Finally
+            FileIO.Close()
+        End Try
     End Sub
 
     ' Load Settings in XML Format
@@ -76,8 +83,11 @@ Public Class Tools
             If FileIO.CanRead Then
                 Dim XmlSettings As New System.Xml.XmlReaderSettings
                 XmlSettings.XmlResolver = Nothing
-                Settings = tmpSerializer.Deserialize(System.Xml.XmlReader.Create(FileIO, XmlSettings))
-                FileIO.Close()
+                Try
+                    Settings = tmpSerializer.Deserialize(System.Xml.XmlReader.Create(FileIO, XmlSettings))
+                Finally
+                    FileIO.Close()
+                End Try
                 Return Settings
             End If
         End If
@@ -92,6 +102,7 @@ Public Class Tools
         Try
             Formatter.Serialize(FileIO, Settings)
         Catch ex As Exception
+            Throw
         Finally
             FileIO.Close()
         End Try
@@ -325,6 +336,7 @@ Public Class Tools
 
         Dim Reg = Microsoft.Win32.Registry.CurrentUser.CreateSubKey("Software\\SYBELIO\\SYSTEM")
         Tools.rbID = Reg.GetValue("IDENTIFIER", "A")
+        Reg.Close()
         If (Tools.rbCfgID = "") Then Tools.rbCfgID = "????????"
         If NewCfgID <> "" Then Tools.rbCfgID = NewCfgID.PadLeft(8)
 
@@ -520,9 +532,9 @@ Public Class Tools
         Dim ret As New System.Text.StringBuilder(maxLen), T As Integer
         If Tools.R_C Is Nothing Then Tools.R_C = System.Security.Cryptography.RandomNumberGenerator.Create()
         For T = 1 To maxLen
-            If T <= 3 Then ret.Append(Chr(NextRandom(Asc("A"), Asc("Z"))))
-            If T > 6 Then ret.Append(Chr(NextRandom(Asc("a"), Asc("z"))))
-            If (T = 4) Or (T = 5) Or (T = 6) Then ret.Append(Chr(NextRandom(Asc("1"), Asc("9"))))
+            If T <= 3 Then ret.Append(Chr(NextRandom(Asc("A"), Asc("Z") + 1)))
+            If T > 6 Then ret.Append(Chr(NextRandom(Asc("a"), Asc("z") + 1)))
+            If (T = 4) Or (T = 5) Or (T = 6) Then ret.Append(Chr(NextRandom(Asc("1"), Asc("9") + 1)))
         Next
         Return ret.ToString
     End Function
@@ -588,6 +600,7 @@ Public Class Tools
                 Ret.Append(chars, 0, dec.GetChars(buffer, 0, AnzBytes, chars, 0))
                 AnzBytes = ResponseStream.Read(buffer, 0, 512)
             End While
+            UriResponse.Close() ' also closes ResponseStream and frees the connection
         Catch ex As Exception ' Non-existent Pages, no Rights etc.
         End Try
         If ReplaceBareLineFeeds = True Then Ret.Replace(vbCrLf, "")

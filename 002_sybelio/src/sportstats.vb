@@ -121,8 +121,16 @@ Public Class SportStats
             ' STATTEXT is tab-separated: total, P, S, then slots for IN, SP, PU, MS and RL in that
             ' order. An empty slot still gets its tab, so every field keeps a fixed position.
             sb.Append("'" & StatFormat(tTOShot, tTOHit) & vbTab)
-            sb.Append("P:" & StatFormat(pTOShot, pTOHit) & vbTab)
-            sb.Append("S:" & StatFormat(sTOShot, sTOHit) & vbTab)
+            If pTOShot > 0 Then
+                sb.Append("P:" & StatFormat(pTOShot, pTOHit) & vbTab)
+            Else
+                sb.Append(vbTab)
+            End If
+            If sTOShot > 0 Then
+                sb.Append("S:" & StatFormat(sTOShot, sTOHit) & vbTab)
+            Else
+                sb.Append(vbTab)
+            End If
 
             If tINShot > 0 Then
                 sb.Append("IN:" & StatFormat(tINShot, tINHit) & vbTab)

@@ -121,7 +121,7 @@ Public Class ImportJobsTests
 
     ''' <summary>
     ''' A1 shoots "1020" in five World Cup individual races (P 7 of 10, S 10 of 10 each: 85 of 100);
-    ''' A2 "0000" in one World Cup and one European Cup race.
+    ''' A2 "0000" in one World Cup and one European Cup race; A3 "1" prone only in one sprint.
     ''' </summary>
     Private Shared Function Statistics(StatId As String) As String()
         Clean("9114")
@@ -135,6 +135,9 @@ Public Class ImportJobsTests
         AddResult("BT9114SWRLCP01SMIN", 2, "BT9114A2", 2, "2", "Q", "0000")
         AddRace("BT9114SCEUCP01SMIN", Nothing)
         AddResult("BT9114SCEUCP01SMIN", 1, "BT9114A2", 1, "1", "Q", "0000")
+        AddAthlete("BT9114A3", "Prone", "M", New Date(1980, 1, 1))
+        AddRace("BT9114SCEUCP01SMSP", Nothing)
+        AddResult("BT9114SCEUCP01SMSP", 1, "BT9114A3", 1, "1", "Q", "1")
         Using C = Open()
             Assert.Equal("Shooting Statistics generated succesfully.", SportStats.BuildStatistics(C, StatId.ToLower, "", "9114"))
         End Using
@@ -143,7 +146,7 @@ Public Class ImportJobsTests
 
     <Fact>
     Public Sub D14_ShootingStatisticsOfAllRaces()
-        Assert.Equal({"BT9114A1  85", "BT9114A1 IN 85", "BT9114A2  100", "BT9114A2 IN 100"}, Statistics("SHOOTALL"))
+        Assert.Equal({"BT9114A1  85", "BT9114A1 IN 85", "BT9114A2  100", "BT9114A2 IN 100", "BT9114A3  80", "BT9114A3 SP 80"}, Statistics("SHOOTALL"))
         Assert.Equal("85/100 (85%)" & vbTab & "P:35/50 (70%)" & vbTab & "S:50/50 (100%)" & vbTab & "IN:85/100 (85%)" & New String(vbTab(0), 5),
                      Scalar("SELECT STATTEXT FROM STATVALUES WHERE STATID='SHOOTALL' AND IBUID='BT9114A1' AND DISID IS NULL"))
     End Sub

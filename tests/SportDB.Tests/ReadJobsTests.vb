@@ -162,6 +162,11 @@ Public Class ReadJobsTests
         Assert.Equal(28, CInt(DS.Tables("Birthdays").Rows(0)("age")))
         Assert.Equal("Old Young Anna Anna", String.Join(" ", {"OldestMan", "YoungestMan", "OldestWoman", "YoungestWoman"}.Select(Function(T) DS.Tables(T).Rows(0)("reportfamilyname"))))
         Assert.Equal(New Date(2008, 12, 5), SportDB.FirstDayOfEvent(E))
+        ' An event across two months finds the birthdays in both.
+        AddEvent("BT9104SWRLCP02", New Date(2008, 11, 28), New Date(2008, 12, 6), "OR9104A")
+        AddAthlete("BT9104A4", "November", "W", New Date(1985, 11, 30))
+        Exec("INSERT INTO ENTRIES (EVENTID, IBUID, FUNCID) VALUES ('BT9104SWRLCP02', 'BT9104A1', 'ATH'), ('BT9104SWRLCP02', 'BT9104A4', 'ATH')")
+        Assert.Equal({"November", "Young"}, Column(SportDB.EventData("BT9104SWRLCP02").Tables("Birthdays"), "reportfamilyname"))
 
         Dim CD = SportDB.CompetitionData(R)
         Assert.Equal({"BT9104A1", "BT9104A2"}, Column(CD.Tables("Results"), "IBUID"))
@@ -212,8 +217,8 @@ Public Class ReadJobsTests
     Public Sub D10_BiosDatasWithAndWithoutResults()
         Clean("9110")
         AddAthlete("BT9110A1", "Bio", "W", New Date(1985, 5, 5), "SWE")
-        Exec("INSERT INTO BIOSCONTENTS (BIOSID, PERSDBFIELD, DATATYPE) VALUES ('BC9110N', 'NOC', 'S'), ('BC9110H', '', 'B'), ('BC9110T', NULL, 'S')")
-        Exec("INSERT INTO BIOS (IBUID, BIOSID, BITDATA, DATA) VALUES ('BT9110A1', 'BC9110H', 1, NULL), ('BT9110A1', 'BC9110T', NULL, 'Skiing')")
+        Exec("INSERT INTO BIOSCONTENTS (BIOSID, PERSDBFIELD, DATATYPE) VALUES ('BC9110N', 'NOC', 'S'), ('BC9110H', '', 'B'), ('BC9110T', NULL, 'S'), ('BC9110I', NULL, 'I')")
+        Exec("INSERT INTO BIOS (IBUID, BIOSID, BITDATA, DATA) VALUES ('BT9110A1', 'BC9110H', 1, NULL), ('BT9110A1', 'BC9110T', NULL, 'Skiing'), ('BT9110A1', 'BC9110I', NULL, '42')")
         AddOrg("OR9110", "Org", "NOR")
         AddEvent("BT9110SWRLCP01", New Date(2010, 1, 1), New Date(2010, 1, 2))
         AddRace("BT9110SWRLCP01SWSP", New Date(2010, 1, 1, 10, 0, 0))
@@ -224,11 +229,12 @@ Public Class ReadJobsTests
         Dim C As SqlConnection = Nothing
         Dim BD = SportDB.BiosDatas(C, "BT9110A1")
         Assert.False(BD.Tables.Contains("Results"))
-        Assert.Equal(2, BD.Tables("Bios").Rows.Count)
+        Assert.Equal(3, BD.Tables("Bios").Rows.Count)
         Assert.Equal("NOC", SportDB.BiosDBField(BD, "bc9110n"))
         Assert.Equal("SWE", SportDB.BiosData("BC9110N", BD))
         Assert.Equal(True, SportDB.BiosData("BC9110H", BD))
         Assert.Equal("Skiing", SportDB.BiosData("bc9110t", BD))
+        Assert.Equal(42, SportDB.BiosData("BC9110I", BD))
 
         BD = SportDB.BiosDatas(C, "BT9110A1", True)
         Assert.Equal("Org (NOR)", SportDB.Organizer(BD.Tables("Results").Rows(0)))

@@ -22,6 +22,8 @@ Public Class RaceTimeTests
         Dim Text As String = New RaceTime(-62500, 3).ToString
         Assert.Equal("-1:02.500", Text)
         Assert.Equal(-62500, New RaceTime(Text).Value)
+        ' As points the sign comes once, also above minus one second.
+        Assert.Equal({"-1.23", "-0.5"}, {New RaceTime(-1230).ToPoints(2), New RaceTime(-500).ToPoints(1)})
     End Sub
 
     <Fact>

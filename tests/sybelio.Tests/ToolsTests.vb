@@ -140,8 +140,8 @@ Public Class ToolsTests
 
     ' ---------- L9: web page ----------
 
-    ' Serves Body once from a listener on a free loopback port and loads it as a caller would.
-    Private Shared Function LoadServed(Body As Byte(), ReplaceBareLineFeeds As Boolean) As String
+    ' Serves Body from a listener on a free loopback port and loads it as a caller would, Times times.
+    Private Shared Function LoadServed(Body As Byte(), ReplaceBareLineFeeds As Boolean, Optional Times As Integer = 1) As String
         Dim L As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
         L.Start()
         Dim Port As Integer = CType(L.LocalEndpoint, Net.IPEndPoint).Port
@@ -150,12 +150,17 @@ Public Class ToolsTests
         H.Prefixes.Add("http://127.0.0.1:" & Port & "/")
         H.Start()
         Threading.Tasks.Task.Run(Sub()
-                                     Dim C As Net.HttpListenerContext = H.GetContext()
-                                     C.Response.ContentLength64 = Body.Length
-                                     C.Response.OutputStream.Write(Body, 0, Body.Length)
-                                     C.Response.Close()
+                                     For I = 1 To Times
+                                         Dim C As Net.HttpListenerContext = H.GetContext()
+                                         C.Response.ContentLength64 = Body.Length
+                                         C.Response.OutputStream.Write(Body, 0, Body.Length)
+                                         C.Response.Close()
+                                     Next
                                  End Sub)
         Try
+            For I = 2 To Times
+                Tools.LoadWebPage("http://127.0.0.1:" & Port & "/page.html", ReplaceBareLineFeeds)
+            Next
             Return Tools.LoadWebPage("http://127.0.0.1:" & Port & "/page.html", ReplaceBareLineFeeds).ToString
         Finally
             H.Close()
@@ -164,7 +169,8 @@ Public Class ToolsTests
 
     <Fact>
     Public Sub LoadWebPageReadsThePage()
-        Assert.Equal("<p>lineGröße</p>", LoadServed(Text.Encoding.UTF8.GetBytes("<p>line" & vbCrLf & "Größe</p>"), True))
+        ' The third load of one server waits for a connection that the two before did not free.
+        Assert.Equal("<p>lineGröße</p>", LoadServed(Text.Encoding.UTF8.GetBytes("<p>line" & vbCrLf & "Größe</p>"), True, 3))
     End Sub
 
     <Fact>
