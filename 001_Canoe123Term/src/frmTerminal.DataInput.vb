@@ -20,9 +20,9 @@ Partial Public Class frmTerminal
                 Debug.WriteLine(Data)
                 Exit Sub
             End Try
-            Dim System As String = ""
-            If xml.FirstChild.Attributes("System") IsNot Nothing Then System = xml.FirstChild.Attributes("System").Value
-            If xml.FirstChild.Name = "Canoe123" And System = My.Settings.SystemMode Then
+            Dim SystemMode As String = ""
+            If xml.FirstChild.Attributes("System") IsNot Nothing Then SystemMode = xml.FirstChild.Attributes("System").Value
+            If xml.FirstChild.Name = "Canoe123" And SystemMode = My.Settings.SystemMode Then
                 For i As Integer = 1 To xml.FirstChild.ChildNodes.Count
                     Select Case xml.FirstChild.ChildNodes(i - 1).Name
                         Case "TimeOfDay"
@@ -49,7 +49,6 @@ Partial Public Class frmTerminal
                             Dim OnCourse As XmlNode = xml.FirstChild.ChildNodes(i - 1)
                             Dim Position As Integer = OnCourse.Attributes("Position").Value
                             Dim Total As Integer = OnCourse.Attributes("Total").Value
-                            Dim RowUsed As Integer = gridOnCourse.Rows.Count
                             Dim MaxOnCourse As Integer = 0
                             If Total = 1 And gridOnCourse.Rows.Count = 1 Then
                                 gridOnCourse.Rows.Count = 1 + Total + MaxOnCourse
@@ -143,8 +142,8 @@ Partial Public Class frmTerminal
                                 treeSchedule.Nodes.Clear()
                                 Dim foundcurrent As Boolean = False
                                 For j As Integer = 1 To Schedule.ChildNodes.Count
-                                    Dim RaceStatus As Integer = Schedule.ChildNodes(j - 1).Attributes("RaceStatus").Value
-                                    If Not RaceStatus = 5 And Not RaceStatus = 6 And Not RaceStatus = 7 Then
+                                    Dim Status As Integer = Schedule.ChildNodes(j - 1).Attributes("RaceStatus").Value
+                                    If Not Status = RaceStatus.Official And Not Status = RaceStatus.Revised And Not Status = RaceStatus.Cancelled Then
                                         Try
                                             'just try to avoid double gemeldete Teilnehmerreihenfolge...
                                             mScheduledRaces.Add(Schedule.ChildNodes(j - 1).Attributes("ShortTitle").Value, Schedule.ChildNodes(j - 1).Attributes("RaceId").Value)

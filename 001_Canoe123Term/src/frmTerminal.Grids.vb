@@ -63,7 +63,7 @@ Partial Public Class frmTerminal
                 ' lose the value and colour of the competitor who had the row before.
                 For ColIndx = ri.Gates.Length \ 3 + 1 To MAX_GATES
                     gridControl.Item(CurrRowIndx, GateIndx + ColIndx - 1) = ""
-                    gridControl.GetCellRange(CurrRowIndx, GateIndx + ColIndx - 1).Style = gridControl.Styles(0)
+                    gridControl.GetCellRange(CurrRowIndx, GateIndx + ColIndx - 1).Style = gridControl.Styles(CellStyleEnum.Normal)
                 Next
 
                 ' Gates holds three padded characters per gate, so "  0  2 50" gives 0, 2 and 50
@@ -92,7 +92,7 @@ Partial Public Class frmTerminal
                         Else
                             ' The default is set explicitly because rows are reused for the same
                             ' race, and a cell must lose the colour of its earlier value.
-                            rg.Style = gridControl.Styles(0)
+                            rg.Style = gridControl.Styles(CellStyleEnum.Normal)
                         End If
                     Next
                 End If

@@ -390,7 +390,6 @@ Partial Public Class frmTerminal
 
                             'Construct XML document
                             Dim lDoc As XmlDocument = New XmlDocument
-                            lDoc = New XmlDocument
 
                             Dim lRoot As XmlElement = lDoc.CreateElement("Canoe123")
                             lRoot.SetAttribute("System", My.Settings.SystemMode)

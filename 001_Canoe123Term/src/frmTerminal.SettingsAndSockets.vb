@@ -1,5 +1,4 @@
 Imports System.Data.OleDb
-Imports sportlib.Functions
 Imports C1.Win.C1FlexGrid
 Imports sybelio
 

@@ -1,8 +1,6 @@
 Partial Public Class frmTerminal
     Inherits System.Windows.Forms.Form
 
-    Private a As String
-
     Private Class clsCollectedImpulse ' Classe per mtorizzare ogni impulso nell'imbuto di raccolta all'arrivo
         Public Assigned As String
         Public Channel As Integer
@@ -88,7 +86,6 @@ Partial Public Class frmTerminal
                     Dim X As Xml.XmlDocument
                     X = New Xml.XmlDocument
                     Dim wmsg As Xml.XmlElement
-                    X = New Xml.XmlDocument
                     wmsg = X.CreateElement("Canoe123")
                     wmsg.SetAttribute("System", My.Settings.SystemMode)
                     X.AppendChild(wmsg)

@@ -1,6 +1,4 @@
 Imports sybelio
-Imports Sportlib
-Imports Sportlib.Timing
 Imports System.Windows.Forms
 
 <Global.Microsoft.VisualBasic.CompilerServices.DesignerGenerated()> _
