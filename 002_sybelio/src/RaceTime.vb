@@ -128,7 +128,7 @@ Imports System.Text
         End If
 
         'Vorzeichen suchen
-        If Not (S(0) <> "-") Then
+        If S(0) = "-" Then
             negative = True
             ' The sign becomes a space so the zero-stripping loop below treats both signs alike;
             ' "-" is put back after trimming.

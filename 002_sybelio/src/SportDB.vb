@@ -1152,8 +1152,6 @@ Public Class SportDB
 
         Catch ex As Exception
             LastError = ex.Message
-        Finally
-
         End Try
 
         Try
@@ -1163,7 +1161,7 @@ Public Class SportDB
         Catch ex As Exception
         End Try
 
-        Return (E)
+        Return E
 
     End Function
 
@@ -1420,7 +1418,6 @@ Public Class SportDB
 
         Dim EData As New DataSet("SportDBCurrent")
 
-        Dim KeepOpen As Boolean = False
         Dim DA As SqlDataAdapter
         Dim DT As DataTable
         Dim DR As DataRow
@@ -1590,17 +1587,15 @@ Public Class SportDB
             SB3.Append(" WHERE IBUID=@p0")
             Dim CMD As SqlCommand
             Dim p As SqlParameter
-            Dim x As Integer
             For irow = 1 To DT.Rows.Count
                 CMD = New SqlCommand(SB3.ToString, SQLConn)
                 For icol = 1 To DT.Columns.Count
-                    p = CMD.Parameters.AddWithValue("@p" & icol.ToString, DT.Rows(irow - 1)(icol - 1))
-                    p.Value = DT.Rows(irow - 1)(icol - 1)
+                    CMD.Parameters.AddWithValue("@p" & icol.ToString, DT.Rows(irow - 1)(icol - 1))
                 Next
                 p = CMD.Parameters.Add("@p0", SqlDbType.VarChar)
                 p.Value = DT.Rows(irow - 1).Item("ibuid")
                 Try
-                    x = CMD.ExecuteNonQuery
+                    CMD.ExecuteNonQuery()
                 Catch ex As Exception
                     SB.Append("Error while Updating Athlete Data:" & ex.Message & vbCrLf)
                 End Try
@@ -1686,7 +1681,6 @@ Public Class SportDB
 
         Dim EData As New DataSet("SportDBCurrent")
 
-        Dim KeepOpen As Boolean = False
         Dim DA As SqlDataAdapter
         Dim DR As DataRow
         Dim CupId As String
@@ -1890,7 +1884,6 @@ Public Class SportDB
 
         Dim importsentries As Boolean = False
 
-        Dim KeepOpen As Boolean = False
         Dim DA As SqlDataAdapter
         Dim DR As DataRow
         Dim EventID As String
@@ -2009,17 +2002,15 @@ Public Class SportDB
             SB3.Append(" WHERE IBUID=@p0")
             Dim CMD As SqlCommand
             Dim P As SqlParameter
-            Dim X As Integer
             For iRow = 1 To DT.Rows.Count
                 CMD = New SqlCommand(SB3.ToString, SQLConn)
                 For iCol = 1 To DT.Columns.Count
-                    P = CMD.Parameters.AddWithValue("@p" & iCol.ToString, DT.Rows(iRow - 1)(iCol - 1))
-                    P.Value = DT.Rows(iRow - 1)(iCol - 1)
+                    CMD.Parameters.AddWithValue("@p" & iCol.ToString, DT.Rows(iRow - 1)(iCol - 1))
                 Next
                 P = CMD.Parameters.Add("@p0", SqlDbType.VarChar)
                 P.Value = DT.Rows(iRow - 1).Item("ibuid")
                 Try
-                    X = CMD.ExecuteNonQuery
+                    CMD.ExecuteNonQuery()
                 Catch ex As Exception
                 End Try
             Next

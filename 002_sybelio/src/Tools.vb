@@ -3,7 +3,7 @@ Imports Microsoft.Win32.Registry
 
 Public Class Tools
 
-    Private Shared R_C As System.Security.Cryptography.RandomNumberGenerator
+    Private Shared RandomGenerator As System.Security.Cryptography.RandomNumberGenerator
     Private Shared rbID As String
     Private Shared rbCfgID As String
 
@@ -26,7 +26,6 @@ Public Class Tools
     Public Shared Sub FormSizeFromSettings(ByVal f As Form)
         Dim R As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.CurrentUser.CreateSubKey("Software\\" & Application.CompanyName & "\\" & Application.ProductName & "\\Form_" & f.Name)
         If R.ValueCount > 0 Then
-            Dim Left As String = R.GetValue("Left", f.Left)
             f.Left = R.GetValue("Left", f.Left.ToString)
             f.Top = R.GetValue("Top", f.Top.ToString)
             If f.IsMdiContainer Or (f.FormBorderStyle = FormBorderStyle.Sizable Or f.FormBorderStyle = FormBorderStyle.SizableToolWindow) Then
@@ -330,7 +329,6 @@ Public Class Tools
         ' Sendpufferänderung ----------------------------------------------------------------------------------------------------
         Dim MM As New System.Text.StringBuilder
         Dim TimeStp As Date
-        Dim chk As Integer
 
         REM  bei ev. FremdSystem hier die CfgId lesen oder die Zahl aus dem System der ausgesagt
 
@@ -353,7 +351,6 @@ Public Class Tools
             MM.Append(cmdId.ToString("X").PadLeft(2, "0"))                  ' Command (2 Zeichen)
             MM.Append(Data)
             MM.Replace("....", (MM.Length + 3).ToString.PadLeft(4, "0"), 1, 4)
-            chk = 0
             MM.Append("00")
             MM.Append(ASCIIBinary.ETX)
             Return MM.ToString
@@ -523,14 +520,14 @@ Public Class Tools
     ' Liefert eine Zufallszahl im Bereich MinValue (inklusive) bis MaxValue (exklusive)
     Private Shared Function NextRandom(ByVal MinValue As Integer, ByVal MaxValue As Integer) As Integer
         Dim Bytes(3) As Byte
-        Tools.R_C.GetBytes(Bytes)
+        Tools.RandomGenerator.GetBytes(Bytes)
         Return MinValue + CInt(BitConverter.ToUInt32(Bytes, 0) Mod CUInt(MaxValue - MinValue))
     End Function
 
     ' Erzeugt ein Paßwort der Länge Maxlen (3 Großbuchstaben, 3 Ziffern, danach Kleinbuchstaben)
     Public Shared Function makePassword(ByVal maxLen As Integer) As String
         Dim ret As New System.Text.StringBuilder(maxLen), T As Integer
-        If Tools.R_C Is Nothing Then Tools.R_C = System.Security.Cryptography.RandomNumberGenerator.Create()
+        If Tools.RandomGenerator Is Nothing Then Tools.RandomGenerator = System.Security.Cryptography.RandomNumberGenerator.Create()
         For T = 1 To maxLen
             If T <= 3 Then ret.Append(Chr(NextRandom(Asc("A"), Asc("Z") + 1)))
             If T > 6 Then ret.Append(Chr(NextRandom(Asc("a"), Asc("z") + 1)))

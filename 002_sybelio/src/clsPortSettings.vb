@@ -82,13 +82,13 @@
 
                 End Try
                 If s.Length > 5 Then
-                    Me.Parity = (s(5))
+                    Me.Parity = s(5)
                 End If
                 If s.Length > 6 Then
-                    Me.Handshaking = (s(6))
+                    Me.Handshaking = s(6)
                 End If
                 If s.Length > 7 Then
-                    Me.HostName = (s(7))
+                    Me.HostName = s(7)
                 End If
                 If s.Length > 8 Then
                     Me.Encoding = [Enum].Parse(GetType(StreamEncodings), s(8))

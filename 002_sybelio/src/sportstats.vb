@@ -114,7 +114,6 @@ Public Class SportStats
                 Exit Sub
             End If
 
-            sb.Length = 0
             sb.Append("INSERT STATVALUES (STATID, IBUID, SEASONID, STATVALUE, STATTEXT) VALUES (@STATID, ")
             sb.Append("@IBUID, @SEASONID, ")
             sb.Append(Prozent(tTOShot, tTOHit).ToString & ", ")
@@ -193,7 +192,6 @@ Public Class SportStats
             Dim cmd As New SqlClient.SqlCommand("", SQLConn)
             Dim sb As New System.Text.StringBuilder
 
-            sb.Length = 0
             sb.Append("INSERT STATVALUES (STATID, DISID, IBUID, SEASONID, STATVALUE, STATTEXT) VALUES (@STATID, '" & disId & "', ")
             sb.Append("@IBUID, @SEASONID, ")
             sb.Append(Prozent(Shot, Hit).ToString & ", ")
