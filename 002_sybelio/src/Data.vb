@@ -138,7 +138,7 @@ End Class
     Public Sub Hit(ByVal Target As Integer)
         ' A lane built directly has an empty image until Reset or TargetImage fills it, and
         ' Replace then throws for any target, so the image must hold five characters first.
-        If Target >= 1 And Target <= 5 Then
+        If Target >= 1 And Target <= RacemanLimits.MAX_TARGETS Then
             mShots += 1
             ' Replace only swaps a "0" at position Target-1, so the first hit on a target
             ' writes the current shot count there and later hits on the same target count a

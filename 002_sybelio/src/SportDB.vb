@@ -1360,7 +1360,7 @@ Public Class SportDB
 
         DA = New SqlDataAdapter("SELECT * FROM EVENTS WHERE EVENTID=@EventID", SQLConn)
         ' A RaceID starts with the 14-character id of its event.
-        DA.SelectCommand.Parameters.AddWithValue("@EventID", RaceID.Substring(0, 14))
+        DA.SelectCommand.Parameters.AddWithValue("@EventID", RaceID.Substring(0, RacemanLimits.KEYSIZE_EVENT))
         DA.Fill(DS, "Events")
 
         DA = New SqlDataAdapter("SELECT * FROM RACES WHERE RACEID=@RaceID", SQLConn)
