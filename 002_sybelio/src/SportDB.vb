@@ -634,9 +634,9 @@ Public Class SportDB
             Dim SDA As New SqlDataAdapter(SB.ToString, SQLConn)
             SDA.SelectCommand.Parameters.AddWithValue("@EventID", If(EventID, ""))
             SDA.Fill(DS, "Schedule")
-            If UseThisConnection Is Nothing Then SQLConn.Close()
         Catch ex As Exception
             LastError = ex.Message
+        Finally
             If UseThisConnection Is Nothing Then SQLConn.Close()
         End Try
 
@@ -800,11 +800,10 @@ Public Class SportDB
             DA.SelectCommand = SQLCmd
             DA.Fill(DS, "CupList")
 
-            If KeepOpen Then SQLConn.Close()
-
             Return DS
         Catch ex As Exception
             LastError = ex.Message
+        Finally
             If KeepOpen AndAlso SQLConn IsNot Nothing Then SQLConn.Close()
         End Try
 
